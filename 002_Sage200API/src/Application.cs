@@ -1,0 +1,56 @@
+using Sage200APIHelper;
+using Sage200APIHelper.Helpers;
+using System;
+using System.ServiceModel;
+using System.ServiceModel.Channels;
+using System.ServiceModel.Description;
+using System.Threading;
+
+namespace Sage200API
+{
+    public class Application
+    {
+        private static NetTcpBinding _netTcpBinding = new NetTcpBinding
+        {
+            ReceiveTimeout = new TimeSpan(2, 0, 0),
+            SendTimeout = new TimeSpan(2, 0, 0),
+            OpenTimeout = new TimeSpan(2, 0, 0),
+            CloseTimeout = new TimeSpan(2, 0, 0),
+            MaxBufferPoolSize = int.MaxValue,
+            MaxBufferSize = int.MaxValue,
+            MaxReceivedMessageSize = int.MaxValue,
+        };
+
+        private static void Main(string[] args)
+        {
+            Sage200Helper.FindAssemblies();
+
+            var _serviceHost = new ServiceHost(typeof(Service));
+            var serviceDebugBehaviour = _serviceHost.Description.Behaviors.Find<ServiceDebugBehavior>();
+            serviceDebugBehaviour.HttpHelpPageEnabled = false;
+            _serviceHost.Open();
+            API.LastActivity = DateTime.Now;
+
+            System.Threading.Timer timer = new System.Threading.Timer(TimerElapsed, null, 0, 60000);
+
+            Console.WriteLine($"Contoso Sage 200 API started @{DateTime.Now}");
+            Console.Read();
+        }
+
+        public static IService GetService()
+        {
+            var endpoint = new EndpointAddress("net.tcp://localhost:5000/Sage200API");
+            var factory = new ChannelFactory<IService>(_netTcpBinding, endpoint);
+            return factory.CreateChannel();
+        }
+
+        private static void TimerElapsed(object o)
+        {
+            if (API.LastActivity < DateTime.Now.AddHours(-1))
+            {
+                Console.WriteLine("Exiting ...");
+                Environment.Exit(0);
+            }
+        }
+    }
+}
