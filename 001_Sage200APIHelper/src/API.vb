@@ -48,6 +48,7 @@ Public Class API
         _companyName = companyName
         Try
             'Connect to Sage
+            _sage200Helper.SetCompany(_companyName)
             Dim status As Sage200Constants.ConnectStatus = _sage200Helper.Connect()
             If status = Sage200Constants.ConnectStatus.COMPANY_NAME_INVALID Then Return New SageAPIResult(String.Format("Company name '{0}' is not valid", _companyName))
             If status = Sage200Constants.ConnectStatus.CONNECT_FAIL Then Return New SageAPIResult(String.Format("Failed to connect to Sage for company '{0}'{1}{2}{3}", _companyName, vbNewLine, vbNewLine, Sage200Helper.LastErrorMessage))

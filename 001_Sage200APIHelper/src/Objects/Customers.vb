@@ -56,7 +56,7 @@ Public Class Sage200Customer : Inherits BaseSage200Object : Implements IComparab
     Private Sub PopulateContacts(sageCustomer As Customer)
         If sageCustomer IsNot Nothing Then
             Dim contacts As CustomerContacts = sageCustomer.Contacts
-            For Each con As CustomerContact In contacts
+            For Each con As Sage.Accounting.SalesLedger.CustomerContact In contacts
 
                 ' Each ledger contact is reduced to its salutation code, its default phone parts
                 ' and its default email.
@@ -236,11 +236,11 @@ Public Class Sage200Customer : Inherits BaseSage200Object : Implements IComparab
                         If sage200CustomerContacts IsNot Nothing Then
                             For Each cont In sage200CustomerContacts
 
-                                Dim customerContact As CustomerContact = Nothing
+                                Dim customerContact As Sage.Accounting.SalesLedger.CustomerContact = Nothing
 
                                 ' If several ledger contacts share the name, the last one found is
                                 ' updated. Ledger contacts not in this list are left as they are.
-                                For Each c As CustomerContact In sageCustomer.Contacts
+                                For Each c As Sage.Accounting.SalesLedger.CustomerContact In sageCustomer.Contacts
                                     If c.FirstName = cont.FirstName And c.LastName = cont.LastName Then
                                         customerContact = c
                                     End If

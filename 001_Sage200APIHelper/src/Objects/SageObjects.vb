@@ -27,6 +27,7 @@ Public Class Sage200SalesInvoice
     End Sub
 
     Public Sub New()
+        MyBase.New()
     End Sub
 
     ''' <summary>
