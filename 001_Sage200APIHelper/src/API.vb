@@ -277,8 +277,7 @@ Public Class API
         Try
             Dim mySage200Journal As New Sage200Journal(journalItemData)
 
-            ' Journal failures report a fixed message rather than a detail from the journal.
-            If Not mySage200Journal.Save() Then Return New SageAPIResult("Sage Journal could not be updated")
+            If Not mySage200Journal.Save() Then Return New SageAPIResult(mySage200Journal.LastErrorMessage)
         Catch ex As Exception
             Return New SageAPIResult(ex.Message)
         End Try

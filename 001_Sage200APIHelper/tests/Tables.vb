@@ -31,5 +31,26 @@ Friend Module Tables
     Public Function Contacts(ParamArray contactRows As Object()()) As DataTable
         Return Table("CONTACTFIRSTNAME,CONTACTLASTNAME,SALUTATION,CONTACTTELEPHONECOUNTRYCODE,CONTACTTELEPHONEAREACODE,CONTACTTELEPHONESUBSCRIBERNUMBER,CONTACTEMAIL", contactRows)
     End Function
+    Public Function InvoiceRow(entryType As Integer, reference As String, instrumentNo As String, instrumentDate As Date) As DataRow
+        Return Table("ENTRYTYPE,REFERENCE,INSTRUMENTNO,SECONDREFERENCENO,INSTRUMENTDATE,NETVALUE,TAXVALUE",
+                     {entryType, reference, instrumentNo, "PO-" & instrumentNo, instrumentDate, 150D, 25D}).Rows(0)
+    End Function
+
+    Public Function TaxLines(Optional taxCode As Integer = 1) As DataTable
+        Return Table("GOODS,TAXAMOUNT,TAXCODE", {100D, 20D, taxCode}, {50D, 5D, 2})
+    End Function
+
+    Public Function NominalLines(Optional nominalCode As String = "4000") As DataTable
+        Return Table("NOMINALCODE,COSTCENTRE,DEPARTMENT,NARRATIVE,AMOUNT", {nominalCode, "", "", "Goods", 100D}, {"4000", "LON", "SAL", "Services", 50D})
+    End Function
+
+    ''' <summary>
+    ''' Journal lines of one date; each line gives its narrative, nominal code, department, cost
+    ''' centre, debit and credit.
+    ''' </summary>
+    Public Function JournalLines(instrumentDate As Date, ParamArray lines As Object()()) As DataTable
+        Return Table("INSTRUMENTDATE,NARRATIVE,NOMINALCODE,DEPARTMENTCODE,COSTCENTRECODE,DEBITVALUEEXCVAT,CREDITVALUEEXCVAT",
+                     lines.Select(Function(line) New Object() {instrumentDate}.Concat(line).ToArray()).ToArray())
+    End Function
 
 End Module

@@ -1,11 +1,3 @@
-Imports System.Reflection
-Imports Microsoft.Win32
-Imports Sage.Accounting.NominalLedger
-Imports Sage.Accounting.SalesLedger
-Imports Sage.Common.Data
-Imports Sage.ObjectStore
-Imports Sage200APIHelper.Objects
-
 Namespace Helpers
 
 ''' <summary>

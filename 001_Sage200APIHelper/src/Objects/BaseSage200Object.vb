@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports Sage200APIHelper.Helpers
-
 Namespace Objects
 
 ''' <summary>
