@@ -41,18 +41,18 @@ Public Class API
     ''' <param name="companyName">The Sage company name</param>
     ''' <returns><see cref="SageAPIResult"/></returns>
     Public Function OpenConnection(companyName As String) As SageAPIResult
-        ' Checks further down can leave the method before the new key is made, so after a failed
-        ' open the previous key stays valid.
+        ' Checks further down can leave the method before the new key and company name are kept, so
+        ' after a failed open the previous key stays valid for the previous company.
         Call UpdateLastActivity()
         Console.WriteLine(String.Format("Opening Connection to Sage ... @{0}", Date.Now))
-        _companyName = companyName
         Try
             'Connect to Sage
-            _sage200Helper.SetCompany(_companyName)
+            _sage200Helper.SetCompany(companyName)
             Dim status As Sage200Constants.ConnectStatus = _sage200Helper.Connect()
-            If status = Sage200Constants.ConnectStatus.COMPANY_NAME_INVALID Then Return New SageAPIResult(String.Format("Company name '{0}' is not valid", _companyName))
-            If status = Sage200Constants.ConnectStatus.CONNECT_FAIL Then Return New SageAPIResult(String.Format("Failed to connect to Sage for company '{0}'{1}{2}{3}", _companyName, vbNewLine, vbNewLine, Sage200Helper.LastErrorMessage))
+            If status = Sage200Constants.ConnectStatus.COMPANY_NAME_INVALID Then Return New SageAPIResult(String.Format("Company name '{0}' is not valid", companyName))
+            If status = Sage200Constants.ConnectStatus.CONNECT_FAIL Then Return New SageAPIResult(String.Format("Failed to connect to Sage for company '{0}'{1}{2}{3}", companyName, vbNewLine, vbNewLine, Sage200Helper.LastErrorMessage))
 
+            _companyName = companyName
             _sage200Helper.SetCompany(_companyName)
         Catch ex As Exception
             Return New SageAPIResult(String.Format("{0} logging in to Sage:{1}{2}{3}", "An error occurred while", vbNewLine, vbNewLine, ex.Message))
@@ -74,10 +74,10 @@ Public Class API
     ''' <returns><see cref="SageAPIResult"/></returns>
     Public Function ValidateCustomer(key As String, clientDataRow As DataRow, clientContactData As DataTable) As SageAPIResult
         Call UpdateLastActivity()
-        ' Reapplies the company from the last OpenConnection call; until one has run, this is
-        ' Nothing.
+        ' Reapplies the company from the last successful OpenConnection call; until one has run,
+        ' this is Nothing, and with no key made yet every key is refused.
         _sage200Helper.SetCompany(_companyName)
-        If key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
 
         Try
             ' The two excluded names are filled by SetCustomerMainAddress and AddCustomerContact
@@ -121,7 +121,7 @@ Public Class API
     Public Function PopulateInvoiceList(key As String, sageYearFromDate As Date?, sageYearToDate As Date?) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
         Try
             ' Fills the shared lists that ValidateClientInvoice searches; on success this falls
             ' through and returns a default SageAPIResult with no error.
@@ -144,7 +144,7 @@ Public Class API
     Public Function ValidateClientInvoice(key As String, clientInvoiceDataRow As DataRow) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
         Try
             Dim myInvoice As BaseSage200SalesObject = Sage200Helper.ConvertRow(Of BaseSage200SalesObject)(clientInvoiceDataRow, New BaseSage200SalesObject().MainExclusionList)
             Dim sageInvoice As BaseSage200SalesObject = Nothing
@@ -170,7 +170,7 @@ Public Class API
     Public Function PopulateJournalList(key As String, sageYearFromDate As Date?, sageYearToDate As Date?) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
         Try
             ' Must run before ValidateJournal, which searches this shared list.
             _journalList = _sage200Helper.GetJournalList(sageYearFromDate, sageYearToDate)
@@ -183,7 +183,7 @@ Public Class API
     Public Function ValidateJournal(key As String, journalDataRow As DataRow) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
         Try
             Dim myJournal As New Sage200JournalItem(journalDataRow)
 
@@ -209,7 +209,7 @@ Public Class API
     Public Function PostCustomer(key As String, clientDataRow As DataRow, clientContactData As DataTable) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
 
         Try
             ' Unlike the validate methods, the post methods do not disconnect when an exception is
@@ -232,7 +232,7 @@ Public Class API
     Public Function PostClientInvoice(key As String, invoiceDataRow As DataRow, exportTaxData As DataTable, nominalData As DataTable) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
 
         Try
             Dim mySage200Invoice As BaseSage200SalesObject = Nothing
@@ -272,7 +272,7 @@ Public Class API
     Public Function PostJournal(key As String, journalItemData As DataTable) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
 
         Try
             Dim mySage200Journal As New Sage200Journal(journalItemData)

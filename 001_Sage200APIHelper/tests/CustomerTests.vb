@@ -19,6 +19,19 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
+    Public Sub ValidateCustomerTakesMissingValuesAsEmpty()
+        Dim key = OpenKey()
+        Dim customer = CustomerRow("BLANK-1")
+        customer("MAINTELEPHONESUBSCRIBERNUMBER") = DBNull.Value
+        customer("ADDRESSLINE3") = DBNull.Value
+        Dim noLastName = Contacts(TwoContacts)
+        noLastName.Rows(1)("CONTACTLASTNAME") = DBNull.Value
+        _api.PostCustomer(key, customer, noLastName)
+
+        Assert.Equal(SageStatus.Identical, _api.ValidateCustomer(key, customer, noLastName).SageStatusID)
+    End Sub
+
+    <Fact>
     Public Sub PostCustomerWritesAndThenUpdatesTheLedgerCustomer()
         Dim key = OpenKey()
         Dim existing = CustomerFactory.Factory.CreateNew()
@@ -52,6 +65,9 @@ Public Class CustomerTests
         Dim key = OpenKey()
 
         Assert.Equal("The Sage Reference Number cannot be null", _api.PostCustomer(key, CustomerRow(""), Contacts(TwoContacts)).CriticalErrorMessage)
+        Dim noReference = CustomerRow("")
+        noReference("REFERENCE") = DBNull.Value
+        Assert.Equal("The Sage Reference Number cannot be null", _api.PostCustomer(key, noReference, Contacts(TwoContacts)).CriticalErrorMessage)
         Assert.Equal("Unknown salutation value (Sir)", _api.PostCustomer(key, CustomerRow("MISTAKE-1"), Contacts({"Ann", "Smith", "Sir", "", "", "", ""})).CriticalErrorMessage)
         Assert.Null(CustomersFactory.Factory.CreateNew()("MISTAKE-1"))
     End Sub

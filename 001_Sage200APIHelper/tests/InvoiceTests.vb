@@ -45,6 +45,19 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
+    Public Sub TheCustomerWrapperFollowsTheReference()
+        OpenKeyWithCustomer("INV-C4")
+        OpenKeyWithCustomer("INV-C5")
+        Dim invoice As New Objects.Sage200SalesInvoice With {.Reference = "INV-C4"}
+        Dim item As New Objects.Sage200NominalAnalysisItem With {.Reference = "INV-C4"}
+        Assert.Equal({"INV-C4", "INV-C4"}, {invoice.Sage200Customer.Reference, item.Sage200Customer.Reference})
+
+        invoice.Reference = "INV-C5"
+        item.Reference = "INV-C5"
+        Assert.Equal({"INV-C5", "INV-C5"}, {invoice.Sage200Customer.Reference, item.Sage200Customer.Reference})
+    End Sub
+
+    <Fact>
     Public Sub PostClientInvoiceReportsMistakesAndPostsNothing()
         Dim key = OpenKeyWithCustomer("INV-C3")
         _api.PostClientInvoice(key, InvoiceRow(SALES_INVOICE, "INV-C3", "INV-0003", Date.Today), TaxLines(), NominalLines())

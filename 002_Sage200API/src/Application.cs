@@ -35,12 +35,15 @@ namespace Sage200API
 
             Console.WriteLine($"Contoso Sage 200 API started @{DateTime.Now}");
             Console.Read();
+            GC.KeepAlive(timer);
         }
+
+        private static ChannelFactory<IService> _factory;
 
         public static IService GetService()
         {
             var endpoint = new EndpointAddress("net.tcp://localhost:5000/Sage200API");
-            var factory = new ChannelFactory<IService>(_netTcpBinding, endpoint);
+            var factory = _factory ?? (_factory = new ChannelFactory<IService>(_netTcpBinding, endpoint));
             return factory.CreateChannel();
         }
 

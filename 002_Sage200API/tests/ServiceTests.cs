@@ -34,6 +34,15 @@ namespace Sage200API.Tests
         }
     }
 
+    public class FreshServiceTests : IClassFixture<RunningService>
+    {
+        [Fact]
+        public void AnEmptyKeyIsRefusedBeforeAnyConnectionIsOpened()
+        {
+            Assert.Equal("Invalid security key", Application.GetService().PopulateJournalList("", null, null).CriticalErrorMessage);
+        }
+    }
+
     public class ServiceTests : IClassFixture<RunningService>
     {
         private readonly IService _service = Application.GetService();

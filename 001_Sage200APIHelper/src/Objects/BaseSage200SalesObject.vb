@@ -15,8 +15,8 @@ Public Class BaseSage200SalesObject
 
 
     ''' <summary>
-    ''' Wraps SageCustomer on first read and reuses that wrapper afterwards. It returns Nothing and
-    ''' clears the cache while SageCustomer is Nothing.
+    ''' Wraps SageCustomer on first read and reuses that wrapper until Reference is set. It returns
+    ''' Nothing and clears the cache while SageCustomer is Nothing.
     ''' </summary>
     Public ReadOnly Property Sage200Customer As Sage200Customer
         Get
@@ -41,8 +41,9 @@ Public Class BaseSage200SalesObject
         Set(value As String)
             _Reference = value
             ' Setting the reference also looks up the customer with that reference and replaces
-            ' SageCustomer.
+            ' SageCustomer and its wrapper.
             SageCustomer = CustomersFactory.Factory.CreateNew()(value)
+            _sage200Customer = Nothing
         End Set
     End Property
 
@@ -182,13 +183,13 @@ Public Class BaseSage200SalesObject
                     ' account surfaces here rather than when the factory builds it.
                     SageNominalAnalysis.NominalSpecification = SageSpecification
                 Catch ex As Exception
-                    ' Only this exact message text is turned into an error result. Any other
-                    ' exception from the assignment is ignored, and the loop moves on to the next
-                    ' item.
+                    ' This exact message text names the account in the error result. Any other
+                    ' exception from the assignment is returned with its own message.
                     If ex.Message = "The account specified does not exist." Then
                         Me.LastErrorMessage = "Nominal account not found for " & Me.sage200NominalAnalysisItems(Index).sage200NominalSpecification.Reference & ", " & Me.sage200NominalAnalysisItems(Index).sage200NominalSpecification.CostCentre & ", " & Me.sage200NominalAnalysisItems(Index).sage200NominalSpecification.Department
                         Return False
                     End If
+                    Return Me.ErrorResult(ex.Message)
                 End Try
             Next
         End If

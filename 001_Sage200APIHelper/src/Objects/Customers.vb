@@ -68,7 +68,7 @@ Public Class Sage200Customer : Inherits BaseSage200Object : Implements IComparab
     Private Sub PopulateContacts(contacts As DataTable)
         For Each contact As DataRow In contacts.Rows
             ' The table must have these column names. Field(Of String) gives Nothing for DBNull,
-            ' which later counts as a difference when compared.
+            ' which later compares equal to an empty string.
             AddCustomerContact(contact.Field(Of String)("ContactFirstName"), contact.Field(Of String)("ContactLastName"), contact.Field(Of String)("Salutation"), contact.Field(Of String)("ContactTelephoneCountryCode"), contact.Field(Of String)("ContactTelephoneAreaCode"), contact.Field(Of String)("ContactTelephoneSubscriberNumber"), contact.Field(Of String)("ContactEmail"))
         Next
     End Sub
@@ -111,10 +111,10 @@ Public Class Sage200Customer : Inherits BaseSage200Object : Implements IComparab
             For Each p In props
                 'Ignoring specific known columns
                 If p.CanRead AndAlso ((MainExclusionList Is Nothing OrElse MainExclusionList.Count = 0) OrElse (MainExclusionList IsNot Nothing AndAlso Not MainExclusionList.Contains(p.Name))) Then
-                    ' Values are compared as strings. A property that is Nothing on either side
-                    ' throws here, and the Catch below turns that into 0, a mismatch.
-                    If Not p.GetValue(other).ToString() = p.GetValue(Me).ToString() Then
-                        Helpers.Sage200DebugHelper.Add("Customer :" & p.Name & " - '" & p.GetValue(other).ToString() & "'")
+                    ' Values are compared as strings, and a property that is Nothing reads as an
+                    ' empty string.
+                    If Not Convert.ToString(p.GetValue(other)) = Convert.ToString(p.GetValue(Me)) Then
+                        Helpers.Sage200DebugHelper.Add("Customer :" & p.Name & " - '" & Convert.ToString(p.GetValue(other)) & "'")
                         thisMatch = 0
                         Exit For
                     End If
@@ -127,8 +127,8 @@ Public Class Sage200Customer : Inherits BaseSage200Object : Implements IComparab
                     For Each p In props
                         'Ignoring specific known columns
                         If p.CanRead AndAlso ((MainExclusionList Is Nothing OrElse Sage200CustomerMainAddress.MainExclusionList.Count = 0) OrElse (Sage200CustomerMainAddress.MainExclusionList IsNot Nothing AndAlso Not Sage200CustomerMainAddress.MainExclusionList.Contains(p.Name))) Then
-                            If Not p.GetValue(other.Sage200CustomerMainAddress).ToString() = p.GetValue(Sage200CustomerMainAddress).ToString() Then
-                                Helpers.Sage200DebugHelper.Add("Address :" & p.Name & " - '" & p.GetValue(other.Sage200CustomerMainAddress).ToString() & "'")
+                            If Not Convert.ToString(p.GetValue(other.Sage200CustomerMainAddress)) = Convert.ToString(p.GetValue(Sage200CustomerMainAddress)) Then
+                                Helpers.Sage200DebugHelper.Add("Address :" & p.Name & " - '" & Convert.ToString(p.GetValue(other.Sage200CustomerMainAddress)) & "'")
                                 thisMatch = 0
                                 Exit For
                             End If
@@ -186,7 +186,7 @@ Public Class Sage200Customer : Inherits BaseSage200Object : Implements IComparab
     End Function
 
     Public Function Save() As Boolean Implements Interfaces.ISaveableToSage.Save
-        Dim customerRef As String = GetType(Sage200Customer).GetProperty(IDField).GetValue(Me).ToString()
+        Dim customerRef As String = CStr(GetType(Sage200Customer).GetProperty(IDField).GetValue(Me))
         Try
 
             If customerRef Is Nothing OrElse customerRef = "" Then
@@ -349,8 +349,8 @@ Public Class Sage200CustomerContact : Inherits BaseSage200Object : Implements IC
     End Function
 
     ''' <summary>
-    ''' There is no Try here. A Nothing property throws to the caller, and the customer comparison
-    ''' then reports a mismatch.
+    ''' There is no Try here. A property that is Nothing reads as an empty string, as it does in
+    ''' the customer comparison.
     ''' </summary>
     Private Overloads Function CompareToAsInteger(other As Sage200CustomerContact) As Integer Implements IComparable(Of Sage200CustomerContact).CompareTo
         Dim thisMatch = 1
@@ -358,8 +358,8 @@ Public Class Sage200CustomerContact : Inherits BaseSage200Object : Implements IC
         For Each p In props
             'Ignoring specific known columns
             If p.CanRead AndAlso ((MainExclusionList Is Nothing OrElse MainExclusionList.Count = 0) OrElse (MainExclusionList IsNot Nothing AndAlso Not MainExclusionList.Contains(p.Name))) Then
-                If Not p.GetValue(other).ToString() = p.GetValue(Me).ToString() Then
-                    Helpers.Sage200DebugHelper.Add("contact :" & p.Name & " - '" & p.GetValue(other).ToString() & "'")
+                If Not Convert.ToString(p.GetValue(other)) = Convert.ToString(p.GetValue(Me)) Then
+                    Helpers.Sage200DebugHelper.Add("contact :" & p.Name & " - '" & Convert.ToString(p.GetValue(other)) & "'")
                     thisMatch = 0
                     Exit For
                 End If
@@ -368,7 +368,7 @@ Public Class Sage200CustomerContact : Inherits BaseSage200Object : Implements IC
 
         If thisMatch = 1 Then
             ' VB string = treats Nothing and "" as equal. So a missing email matches an empty one
-            ' here, though the property loop above would throw on it.
+            ' here, as a missing name does in the property loop above.
             If Not (DefaultEmail = other.DefaultEmail AndAlso DefaultTelephoneAreaCode = other.DefaultTelephoneAreaCode AndAlso DefaultTelephoneCountryCode = other.DefaultTelephoneCountryCode) OrElse DefaultTelephoneSubscriberNumber <> other.DefaultTelephoneSubscriberNumber Then
                 Helpers.Sage200DebugHelper.Add("Contact Details : '" & other.DefaultTelephoneCountryCode & "', '" & other.DefaultTelephoneAreaCode & "', '" & other.DefaultTelephoneSubscriberNumber & "', '" & other.DefaultEmail & "', ")
                 thisMatch = 0

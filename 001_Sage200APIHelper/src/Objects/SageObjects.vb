@@ -305,7 +305,7 @@ Public Class Sage200NominalAnalysisItem
 
     ''' <summary>
     ''' The wrapper is created once and reused while SageCustomer stays set. It is cleared whenever
-    ''' SageCustomer is Nothing.
+    ''' SageCustomer is Nothing or Reference is set.
     ''' </summary>
     Public ReadOnly Property Sage200Customer As Sage200Customer
         Get
@@ -325,8 +325,9 @@ Public Class Sage200NominalAnalysisItem
         Set(value As String)
             _Reference = value
             ' Setting Reference also looks up the customer with that reference and replaces
-            ' SageCustomer.
+            ' SageCustomer and its wrapper.
             SageCustomer = CustomersFactory.Factory.CreateNew()(value)
+            _sage200Customer = Nothing
         End Set
     End Property
 
