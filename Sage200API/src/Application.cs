@@ -42,7 +42,7 @@ namespace Sage200API
 
         public static IService GetService()
         {
-            var endpoint = new EndpointAddress("net.tcp://localhost:5000/Sage200API");
+            var endpoint = new EndpointAddress(Constants.API_ADDRESS);
             var factory = _factory ?? (_factory = new ChannelFactory<IService>(_netTcpBinding, endpoint));
             return factory.CreateChannel();
         }

@@ -55,7 +55,7 @@ Public Class API
             _companyName = companyName
             _sage200Helper.SetCompany(_companyName)
         Catch ex As Exception
-            Return New SageAPIResult(String.Format("{0} logging in to Sage:{1}{2}{3}", "An error occurred while", vbNewLine, vbNewLine, ex.Message))
+            Return New SageAPIResult(String.Format("{0} logging in to Sage:{1}{2}{3}", AN_ERROR_OCCURRED_WHILE, vbNewLine, vbNewLine, ex.Message))
         End Try
 
         ' Removing the hyphens from the GUID leaves 32 hex characters. A new key replaces the
@@ -77,7 +77,7 @@ Public Class API
         ' Reapplies the company from the last successful OpenConnection call; until one has run,
         ' this is Nothing, and with no key made yet every key is refused.
         _sage200Helper.SetCompany(_companyName)
-        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult(INVALID_SECURITY_KEY)
 
         Try
             ' The two excluded names are filled by SetCustomerMainAddress and AddCustomerContact
@@ -87,9 +87,9 @@ Public Class API
 
             For Each contactRow As DataRow In clientContactData.Rows
                 With contactRow
-                    myCustomer.AddCustomerContact(.Field(Of String)("CONTACTFIRSTNAME"), .Field(Of String)("CONTACTLASTNAME"), .Field(Of String)("SALUTATION"),
-                                                  .Field(Of String)("CONTACTTELEPHONECOUNTRYCODE"), .Field(Of String)("CONTACTTELEPHONEAREACODE"), .Field(Of String)("CONTACTTELEPHONESUBSCRIBERNUMBER"),
-                                                  .Field(Of String)("CONTACTEMAIL"))
+                    myCustomer.AddCustomerContact(.Field(Of String)(CUSTOMER_CONTACT_FIELD_ACCOUNT_CONTACTFIRSTNAME), .Field(Of String)(CUSTOMER_CONTACT_FIELD_ACCOUNT_CONTACTLASTNAME), .Field(Of String)(CUSTOMER_CONTACT_FIELD_ACCOUNT_SALUTATION),
+                                                  .Field(Of String)(CUSTOMER_CONTACT_FIELD_ACCOUNT_CONTACTTELEPHONECOUNTRYCODE), .Field(Of String)(CUSTOMER_CONTACT_FIELD_ACCOUNT_CONTACTTELEPHONEAREACODE), .Field(Of String)(CUSTOMER_CONTACT_FIELD_ACCOUNT_CONTACTTELEPHONESUBSCRIBERNUMBER),
+                                                  .Field(Of String)(CUSTOMER_CONTACT_FIELD_ACCOUNT_CONTACTEMAIL))
                 End With
             Next
             'Get Sage Customer
@@ -121,7 +121,7 @@ Public Class API
     Public Function PopulateInvoiceList(key As String, sageYearFromDate As Date?, sageYearToDate As Date?) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult(INVALID_SECURITY_KEY)
         Try
             ' Fills the shared lists that ValidateClientInvoice searches; on success this falls
             ' through and returns a default SageAPIResult with no error.
@@ -144,18 +144,18 @@ Public Class API
     Public Function ValidateClientInvoice(key As String, clientInvoiceDataRow As DataRow) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult(INVALID_SECURITY_KEY)
         Try
             Dim myInvoice As BaseSage200SalesObject = Sage200Helper.ConvertRow(Of BaseSage200SalesObject)(clientInvoiceDataRow, New BaseSage200SalesObject().MainExclusionList)
             Dim sageInvoice As BaseSage200SalesObject = Nothing
 
             ' Precondition: PopulateInvoiceList has run; otherwise the list is Nothing, Find
             ' throws and the catch disconnects.
-            If clientInvoiceDataRow.Field(Of Integer)("ENTRYTYPE") = Sage200Constants.SALES_INVOICE Then
+            If clientInvoiceDataRow.Field(Of Integer)(ENTRYTYPE) = Sage200Constants.SALES_INVOICE Then
                 ' Matching uses InstrumentNo only, so an invoice with the same number but other
                 ' amounts still counts as Identical.
                 sageInvoice = _salesInvoiceList.Find(Function(x) x.InstrumentNo = myInvoice.InstrumentNo)
-            ElseIf clientInvoiceDataRow.Field(Of Integer)("ENTRYTYPE") = Sage200Constants.CREDIT_NOTE Then
+            ElseIf clientInvoiceDataRow.Field(Of Integer)(ENTRYTYPE) = Sage200Constants.CREDIT_NOTE Then
                 sageInvoice = _creditNoteList.Find(Function(x) x.InstrumentNo = myInvoice.InstrumentNo)
             End If
 
@@ -170,7 +170,7 @@ Public Class API
     Public Function PopulateJournalList(key As String, sageYearFromDate As Date?, sageYearToDate As Date?) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult(INVALID_SECURITY_KEY)
         Try
             ' Must run before ValidateJournal, which searches this shared list.
             _journalList = _sage200Helper.GetJournalList(sageYearFromDate, sageYearToDate)
@@ -183,7 +183,7 @@ Public Class API
     Public Function ValidateJournal(key As String, journalDataRow As DataRow) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult(INVALID_SECURITY_KEY)
         Try
             Dim myJournal As New Sage200JournalItem(journalDataRow)
 
@@ -209,7 +209,7 @@ Public Class API
     Public Function PostCustomer(key As String, clientDataRow As DataRow, clientContactData As DataTable) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult(INVALID_SECURITY_KEY)
 
         Try
             ' Unlike the validate methods, the post methods do not disconnect when an exception is
@@ -232,15 +232,15 @@ Public Class API
     Public Function PostClientInvoice(key As String, invoiceDataRow As DataRow, exportTaxData As DataTable, nominalData As DataTable) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult(INVALID_SECURITY_KEY)
 
         Try
             Dim mySage200Invoice As BaseSage200SalesObject = Nothing
 
             ' ENTRYTYPE must be SALES_INVOICE or CREDIT_NOTE for an object to be created here.
-            If invoiceDataRow.Field(Of Integer)("ENTRYTYPE") = Sage200Constants.SALES_INVOICE Then
+            If invoiceDataRow.Field(Of Integer)(ENTRYTYPE) = Sage200Constants.SALES_INVOICE Then
                 mySage200Invoice = New Sage200SalesInvoice(invoiceDataRow)
-            ElseIf invoiceDataRow.Field(Of Integer)("ENTRYTYPE") = Sage200Constants.CREDIT_NOTE Then
+            ElseIf invoiceDataRow.Field(Of Integer)(ENTRYTYPE) = Sage200Constants.CREDIT_NOTE Then
                 mySage200Invoice = New Sage200CreditNote(invoiceDataRow)
             End If
 
@@ -251,14 +251,14 @@ Public Class API
                 With exportTaxRow
                     ' CShort throws OverflowException when TAXCODE is outside -32768 to 32767,
                     ' which ends in the catch below.
-                    mySage200Invoice.AddTaxAnalysisItem(.Field(Of Decimal)("GOODS"), CShort(.Field(Of Integer)("TAXCODE")), .Field(Of Decimal)("TAXAMOUNT"))
+                    mySage200Invoice.AddTaxAnalysisItem(.Field(Of Decimal)(CLIENTINVOICE_EXPORTTAX_GOODS), CShort(.Field(Of Integer)(CLIENTINVOICE_EXPORTTAX_TAXCODE)), .Field(Of Decimal)(CLIENTINVOICE_EXPORTTAX_TAXAMOUNT))
                 End With
             Next
 
             For Each nominalRow As DataRow In nominalData.Rows
                 With nominalRow
-                    mySage200Invoice.AddNominalAnalysisItem(.Field(Of String)("NOMINALCODE"), .Field(Of Decimal)("AMOUNT"),
-                                             .Field(Of String)("COSTCENTRE"), .Field(Of String)("DEPARTMENT"), .Field(Of String)("NARRATIVE"))
+                    mySage200Invoice.AddNominalAnalysisItem(.Field(Of String)(CLIENTINVOICE_NOMINAL_NOMINALCODE), .Field(Of Decimal)(CLIENTINVOICE_NOMINAL_AMOUNT),
+                                             .Field(Of String)(CLIENTINVOICE_NOMINAL_COSTCENTRE), .Field(Of String)(CLIENTINVOICE_NOMINAL_DEPARTMENT), .Field(Of String)(CLIENTINVOICE_NOMINAL_NARRATIVE))
                 End With
             Next
 
@@ -272,7 +272,7 @@ Public Class API
     Public Function PostJournal(key As String, journalItemData As DataTable) As SageAPIResult
         Call UpdateLastActivity()
         _sage200Helper.SetCompany(_companyName)
-        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult("Invalid security key")
+        If _key Is Nothing OrElse key <> _key Then Return New SageAPIResult(INVALID_SECURITY_KEY)
 
         Try
             Dim mySage200Journal As New Sage200Journal(journalItemData)

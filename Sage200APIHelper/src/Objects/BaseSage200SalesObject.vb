@@ -185,7 +185,7 @@ Public Class BaseSage200SalesObject
                 Catch ex As Exception
                     ' This exact message text names the account in the error result. Any other
                     ' exception from the assignment is returned with its own message.
-                    If ex.Message = "The account specified does not exist." Then
+                    If ex.Message = NOMINAL_ACCOUNT_MISSING_EXCEPTION Then
                         Me.LastErrorMessage = "Nominal account not found for " & Me.sage200NominalAnalysisItems(Index).sage200NominalSpecification.Reference & ", " & Me.sage200NominalAnalysisItems(Index).sage200NominalSpecification.CostCentre & ", " & Me.sage200NominalAnalysisItems(Index).sage200NominalSpecification.Department
                         Return False
                     End If

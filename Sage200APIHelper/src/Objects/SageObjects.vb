@@ -156,11 +156,11 @@ Public Class Sage200Journal
         pendingDeferredTransactions.Query.Filters.Add(New Filter("Narrative", FilterOperator.Equal, Narrative))
 
         If postedTransactions Is Nothing Then
-            Return Me.ErrorResult($"{"An error occurred while"} getting Posted Transactions")
+            Return Me.ErrorResult($"{AN_ERROR_OCCURRED_WHILE} getting Posted Transactions")
         ElseIf pendingCurrentTransactions Is Nothing Then
-            Return Me.ErrorResult($"{"An error occurred while"} getting Pending Current Deferred Transactions")
+            Return Me.ErrorResult($"{AN_ERROR_OCCURRED_WHILE} getting Pending Current Deferred Transactions")
         ElseIf pendingDeferredTransactions Is Nothing Then
-            Return Me.ErrorResult($"{"An error occurred while"} getting Pending Deferred Transactions")
+            Return Me.ErrorResult($"{AN_ERROR_OCCURRED_WHILE} getting Pending Deferred Transactions")
         ElseIf postedTransactions.Count > 0 OrElse
             pendingCurrentTransactions.Count > 0 OrElse pendingDeferredTransactions.Count > 0 Then
             Return Me.ErrorResult($"Journal with Narrative '{Narrative}' already exists in Sage")
@@ -282,14 +282,14 @@ Public Property InstrumentNo As String
         MyBase.New()
         ' Field(Of DateTime) throws if INSTRUMENTDATE is null, because DateTime cannot hold
         ' DBNull.
-        InstrumentDate = dataRow.Field(Of DateTime)("INSTRUMENTDATE")
-        NominalCode = dataRow.Field(Of String)("NOMINALCODE")
-        DepartmentCode = dataRow.Field(Of String)("DEPARTMENTCODE")
-        CostCentreCode = dataRow.Field(Of String)("COSTCENTRECODE")
-        Narrative = dataRow.Field(Of String)("NARRATIVE")
+        InstrumentDate = dataRow.Field(Of DateTime)(SALESORDERJOURNAL_INSTRUMENTDATE)
+        NominalCode = dataRow.Field(Of String)(SALESORDERJOURNAL_NOMINALCODE)
+        DepartmentCode = dataRow.Field(Of String)(SALESORDERJOURNAL_DEPARTMENTCODE)
+        CostCentreCode = dataRow.Field(Of String)(SALESORDERJOURNAL_COSTCENTRECODE)
+        Narrative = dataRow.Field(Of String)(SALESORDERJOURNAL_NARRATIVE)
         ' A null amount becomes 0. Both amounts exclude VAT.
-        DebitValue = dataRow.Field(Of Decimal?)("DEBITVALUEEXCVAT").GetValueOrDefault()
-        CreditValue = dataRow.Field(Of Decimal?)("CREDITVALUEEXCVAT").GetValueOrDefault()
+        DebitValue = dataRow.Field(Of Decimal?)(SALESORDERJOURNAL_DEBITVALUEEXCVAT).GetValueOrDefault()
+        CreditValue = dataRow.Field(Of Decimal?)(SALESORDERJOURNAL_CREDITVALUEEXCVAT).GetValueOrDefault()
     End Sub
 
     Public Overridable Overloads Function Save() As Boolean Implements ISaveableToSage.Save
