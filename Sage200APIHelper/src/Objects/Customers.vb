@@ -194,7 +194,7 @@ Public Class Sage200Customer : Inherits BaseSage200Object : Implements IComparab
             Else
                 ' The customer is looked up by reference first, and a new one is created when the
                 ' lookup gives nothing, so Save both inserts and updates.
-                Dim sageCustomer As Customer = CType(CustomersFactory.Factory.CreateNew()(customerRef), Customer)
+                Dim sageCustomer As Customer = CustomersFactory.Factory.CreateNew()(customerRef)
                 If sageCustomer Is Nothing Then
                     sageCustomer = CustomerFactory.Factory.CreateNew
                 End If
@@ -224,7 +224,7 @@ Public Class Sage200Customer : Inherits BaseSage200Object : Implements IComparab
                         Catch ex As Exception
                             ' Two carriage returns separate the fixed text from the exception
                             ' message.
-                            Return ErrorResult("Invalid Address Information. Ensure Address details are populated correctly for the customer. " & Convert.ToChar(13) & Convert.ToChar(13) & ex.Message)
+                            Return ErrorResult("Invalid Address Information. Ensure Address details are populated correctly for the customer. " & vbCr & vbCr & ex.Message)
 
                         End Try
 

@@ -36,7 +36,7 @@ Public Class Sage200SalesInvoice
     ''' </summary>
     Public Overloads Function Equals(sage200Invoice As Sage200SalesInvoice) _
         As Boolean Implements IEquatable(Of Sage200SalesInvoice).Equals
-        If sage200Invoice IsNot Nothing AndAlso sage200Invoice.[GetType]() Is GetType(Sage200SalesInvoice) _
+        If sage200Invoice IsNot Nothing AndAlso sage200Invoice.GetType() Is GetType(Sage200SalesInvoice) _
             AndAlso sage200Invoice.InstrumentNo = Me.InstrumentNo Then Return True
         Return False
     End Function
