@@ -25,10 +25,10 @@ namespace Sage200API
         {
             Sage200Helper.FindAssemblies();
 
-            var _serviceHost = new ServiceHost(typeof(Service));
-            var serviceDebugBehaviour = _serviceHost.Description.Behaviors.Find<ServiceDebugBehavior>();
+            var serviceHost = new ServiceHost(typeof(Service));
+            var serviceDebugBehaviour = serviceHost.Description.Behaviors.Find<ServiceDebugBehavior>();
             serviceDebugBehaviour.HttpHelpPageEnabled = false;
-            _serviceHost.Open();
+            serviceHost.Open();
             API.LastActivity = DateTime.Now;
 
             System.Threading.Timer timer = new System.Threading.Timer(TimerElapsed, null, 0, 60000);

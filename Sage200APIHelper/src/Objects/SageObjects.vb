@@ -408,10 +408,10 @@ Public Class Sage200TaxAnalysisItem
 
 
     Public Sub New(row As DataRow)
-        Me.InitialiseExlusionValues()
+        Me.InitialiseExclusionValues()
     End Sub
 
-    Protected Sub InitialiseExlusionValues()
+    Protected Sub InitialiseExclusionValues()
         MainExclusionList.Add("Goods")
         MainExclusionList.Add("SageTaxCode")
         MainExclusionList.Add("sage200TaxCode")
