@@ -3,10 +3,6 @@ Imports Sage.Utils
 
 Namespace Helpers
 
-''' <summary>
-''' Values of this enum come back from Connect; OpenConnection rejects the two failure values and
-''' otherwise goes on to SetCompany.
-''' </summary>
 Public Module Sage200Constants
 
     Public Const REG_PATH As String = "Software\Sage\MMS"
@@ -21,11 +17,11 @@ Public Module Sage200Constants
     Public Const NOMINAL_ACCOUNT_MISSING_EXCEPTION As String = "The account specified does not exist."
 
     'Properties
-    Public Const MAINEXCLUSIONLISTPROPERTY As String = "MainExclusionList"
     ''' <summary>
     ''' These strings match member names used in API, such as MainExclusionList and
     ''' LastErrorMessage, so renaming a member means changing its constant too.
     ''' </summary>
+    Public Const MAINEXCLUSIONLISTPROPERTY As String = "MainExclusionList"
     Public Const IDFIELDPROPERTY As String = "IDField"
     Public Const LASTERRORMESSAGEPROPERTY As String = "LastErrorMessage"
     Public Const FROMSAGEEXCLUSIONLISTPROPERTY As String = "FromSageExclusionList"
@@ -37,6 +33,10 @@ Public Module Sage200Constants
     Public Const SALES_INVOICE As Integer = 4
     Public Const CREDIT_NOTE As Integer = 5
 
+    ''' <summary>
+    ''' Values of this enum come back from Connect; OpenConnection rejects the two failure values and
+    ''' otherwise goes on to SetCompany.
+    ''' </summary>
     Public Enum ConnectStatus
         OK
         COMPANY_NAME_INVALID
