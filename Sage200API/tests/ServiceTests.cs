@@ -4,6 +4,8 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
+using Sage200APIHelper;
+using Sage200APIHelper.Helpers;
 using Xunit;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
@@ -66,7 +68,7 @@ namespace Sage200API.Tests
             var contacts = Contacts("Ann", "Smith", "Ms", "44", "113", "496 0000", "ann@example.com");
 
             Assert.Null(_service.PostCustomer(key, customer, contacts).CriticalErrorMessage);
-            Assert.Equal(1, _service.ValidateCustomer(key, customer, contacts).SageStatusID);
+            Assert.Equal((int)Constants.SageStatus.Identical, _service.ValidateCustomer(key, customer, contacts).SageStatusID);
         }
 
         [Fact]
@@ -76,13 +78,13 @@ namespace Sage200API.Tests
             Assert.Null(_service.PostCustomer(key, Xml("REFERENCE,NAME", new object[] { "SVC-INV", "Invoiced Customer" }),
                 Contacts("Bob", "Jones", "Mr", "", "", "", "")).CriticalErrorMessage);
             var invoice = Xml("ENTRYTYPE,REFERENCE,INSTRUMENTNO,SECONDREFERENCENO,INSTRUMENTDATE,NETVALUE,TAXVALUE",
-                new object[] { 4, "SVC-INV", "SVC-0001", "PO-1", DateTime.Today, 100m, 20m });
+                new object[] { Sage200Constants.SALES_INVOICE, "SVC-INV", "SVC-0001", "PO-1", DateTime.Today, 100m, 20m });
 
             var posted = _service.PostClientInvoice(key, invoice, Xml("GOODS,TAXAMOUNT,TAXCODE", new object[] { 100m, 20m, 1 }),
                 Xml("NOMINALCODE,COSTCENTRE,DEPARTMENT,NARRATIVE,AMOUNT", new object[] { "4000", "", "", "Consulting", 100m }));
             Assert.Null(posted.CriticalErrorMessage);
             Assert.Null(_service.PopulateInvoiceList(key, DateTime.Today.AddDays(-1), DateTime.Today.AddDays(1)).CriticalErrorMessage);
-            Assert.Equal(1, _service.ValidateClientInvoice(key, invoice).SageStatusID);
+            Assert.Equal((int)Constants.SageStatus.Identical, _service.ValidateClientInvoice(key, invoice).SageStatusID);
         }
 
         [Fact]
@@ -95,7 +97,7 @@ namespace Sage200API.Tests
 
             Assert.Null(_service.PostJournal(key, journal).CriticalErrorMessage);
             Assert.Null(_service.PopulateJournalList(key, DateTime.Today.AddDays(-1), DateTime.Today.AddDays(1)).CriticalErrorMessage);
-            Assert.Equal(1, _service.ValidateJournal(key, journal).SageStatusID);
+            Assert.Equal((int)Constants.SageStatus.Identical, _service.ValidateJournal(key, journal).SageStatusID);
         }
 
         private static string Contacts(params object[] contact) =>

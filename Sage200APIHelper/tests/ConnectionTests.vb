@@ -9,7 +9,7 @@ Public Class ConnectionTests
 
         Assert.Equal("Company name 'Nowhere Ltd' is not valid", result.CriticalErrorMessage)
         Assert.Null(result.Key)
-        Assert.Equal(2, api.ValidateCustomer(previousKey, CustomerRow("CONN-1"), Contacts({"Ann", "Smith", "Ms", "", "", "", ""})).SageStatusID)
+        Assert.Equal(SageStatus.Insert, api.ValidateCustomer(previousKey, CustomerRow("CONN-1"), Contacts({"Ann", "Smith", "Ms", "", "", "", ""})).SageStatusID)
     End Sub
 
     <Fact>
